@@ -39,4 +39,13 @@ Namespace My
             End Get
         End Property
     End Class
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As Global.ClickToSend.My.MySettings
+            Get
+                Return Global.ClickToSend.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
