@@ -106,13 +106,14 @@ Friend Class form1
             ProgressBar1.Value = 0
             ProgressBar1.Visible = False
             StatusLabel.Visible = False
-            G = True
+            G = (tSender.GetStatus() = "Idle") ' the sender is back to Idle only when the server took the message
         Catch ex As Exception
             G = False
         End Try
 
         ' Send the acknowledgement back to the operator
         Try
+            If Not G Then Exit Try ' the report did not go
             Dim SMTPSrv1 As New SmtpClient(SMTPAcc, SMTPPort)
             With SMTPSrv1
                 .EnableSsl = True
@@ -140,6 +141,7 @@ Friend Class form1
             ProgressBar1.Value = 0
             ProgressBar1.Visible = False
             StatusLabel.Visible = False
+            If tSender1.GetStatus() <> "Idle" Then G = False
         Catch ex As Exception
             G = False
         End Try

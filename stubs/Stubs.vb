@@ -1,7 +1,7 @@
 ' Stand-ins for what ClickToSend reaches but can't have here (see README), started by stubs/run:
 '   Stubs serve PFX: the mail server smtp.gmail.com (SMTP on 127.0.0.1:587: STARTTLS with the
-'     certificate PFX, AUTH LOGIN as a sign-in stand-in that takes any password and notes the
-'     account), writing each message to a file in $MAILBOX; and the connection check
+'     certificate PFX, AUTH LOGIN as a sign-in stand-in that takes any password but an empty one
+'     and notes the account), writing each message to a file in $MAILBOX; and the connection check
 '     www.google.com (HTTP on port 80, 200 to any GET).
 '   Stubs ini: the calling program's part: writes logger.ini from ten plain lines on standard input.
 Module Stubs
@@ -78,9 +78,13 @@ Module Stubs
                     Continue Do
                 End If
                 Writer.WriteLine("334 VXNlcm5hbWU6")
-                Login = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Reader.ReadLine()))
+                Dim Account = Text.Encoding.UTF8.GetString(Convert.FromBase64String(Reader.ReadLine()))
                 Writer.WriteLine("334 UGFzc3dvcmQ6")
-                Reader.ReadLine()
+                If Reader.ReadLine() = "" Then
+                    Writer.WriteLine("535 Username and Password not accepted")
+                    Continue Do
+                End If
+                Login = Account
                 Writer.WriteLine("235 Accepted")
             ElseIf Command.StartsWith("MAIL FROM:") Then
                 If Login Is Nothing Then

@@ -96,19 +96,23 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact>
-    Sub SendFailureKeepsTheFilesAndSaysWhereToSendThem()
+    ' a send step fails: with an empty operator e-mail (line 5), the acknowledgement after the report
+    ' went; with an empty password (line 2), the sign-in, which the mail server refuses
+    <Theory>
+    <InlineData(5, 1)>
+    <InlineData(2, 0)>
+    Sub SendFailureKeepsTheFilesAndSaysWhereToSendThem(ByVal Blank As Integer, ByVal Sent As Integer)
         Dim Given = CType(Lines.Clone(), String())
         Given(0) = "Plain"
-        Given(5) = ""
+        Given(Blank) = ""
         Dim Folder = Report(Given)
         Dim Before = Directory.GetFiles(Mailbox)
         Using Program = Start(Folder)
             Try
                 Dim Dialog = Window("^ClickToSend$")
                 Dim Mail = NewMail(Before)
-                Assert.Equal(1, Mail.Length)
-                Assert.Contains("Rcpt-To: <systemlog@logs.example>", Mail(0))
+                Assert.Equal(Sent, Mail.Length)
+                Assert.All(Mail, Sub(M) Assert.Contains("Rcpt-To: <systemlog@logs.example>", M))
                 Run("xdotool", "key --window " & Dialog & " Return")
                 Window("^Your report could not be sent to Example Corp$")
                 Window("^Please try again or e-mail logs.zip to support@logs.example$")
