@@ -1,5 +1,4 @@
 Imports System.Net.Mail
-Imports System.Math
 
 Friend Class form1
     Public Skin As String
