@@ -71,8 +71,8 @@ Friend Class form1
         End Try
     End Function
     Private Function SendTheMail() As Boolean
-        Dim G As Boolean = False
-        Dim WP As Integer = 0
+        Dim Sent As Boolean = False
+        Dim ProgressTicks As Integer = 0
         ' Send the log report 
         Me.Cursor = Cursors.WaitCursor
         Try
@@ -97,7 +97,7 @@ Friend Class form1
             ProgressBar1.Visible = True
             While tSender.IsBusy
                 StatusLabel.Text = tSender.GetStatus()
-                WP += 1 : ProgressBar1.Value = CInt(WP / 100 Mod 100)
+                ProgressTicks += 1 : ProgressBar1.Value = CInt(ProgressTicks / 100 Mod 100)
                 Application.DoEvents()
                 Threading.Thread.Sleep(1)
             End While
@@ -105,14 +105,14 @@ Friend Class form1
             ProgressBar1.Value = 0
             ProgressBar1.Visible = False
             StatusLabel.Visible = False
-            G = (tSender.GetStatus() = "Idle") ' the sender is back to Idle only when the server took the message
+            Sent = (tSender.GetStatus() = "Idle") ' the sender is back to Idle only when the server took the message
         Catch ex As Exception
-            G = False
+            Sent = False
         End Try
 
         ' Send the acknowledgement back to the operator
         Try
-            If Not G Then Exit Try ' the report did not go
+            If Not Sent Then Exit Try ' the report did not go
             Dim SMTPSrv1 As New SmtpClient(SMTPAcc, SMTPPort)
             With SMTPSrv1
                 .EnableSsl = True
@@ -132,7 +132,7 @@ Friend Class form1
             StatusLabel.Visible = True
             While tSender1.IsBusy
                 StatusLabel.Text = tSender1.GetStatus()
-                WP += 1 : ProgressBar1.Value = CInt(WP / 100 Mod 100)
+                ProgressTicks += 1 : ProgressBar1.Value = CInt(ProgressTicks / 100 Mod 100)
                 Application.DoEvents()
                 Threading.Thread.Sleep(1)
             End While
@@ -140,12 +140,12 @@ Friend Class form1
             ProgressBar1.Value = 0
             ProgressBar1.Visible = False
             StatusLabel.Visible = False
-            If tSender1.GetStatus() <> "Idle" Then G = False
+            If tSender1.GetStatus() <> "Idle" Then Sent = False
         Catch ex As Exception
-            G = False
+            Sent = False
         End Try
         Me.Cursor = Cursors.Arrow
-        If G Then
+        If Sent Then
             Application.DoEvents()
             Return True
         Else
