@@ -14,7 +14,7 @@ Friend Class form1
     Const SendersEmail As String = "systemlogsender@logs.example"
     Const SendersDisplayName As String = "System Log"
     Const SendToAddr As String = "systemlog@logs.example"
-    Const SMTPAcc As String = "smtp.gmail.com"
+    Const SMTPHost As String = "smtp.gmail.com"
     Const SMTPPort As Integer = 587
     ' super scrambler
     Function scrstr(ByVal strInput As String) As String
@@ -76,7 +76,7 @@ Friend Class form1
         ' Send the log report 
         Me.Cursor = Cursors.WaitCursor
         Try
-            Dim SMTPSrv As New SmtpClient(SMTPAcc, SMTPPort)
+            Dim SMTPSrv As New SmtpClient(SMTPHost, SMTPPort)
             With SMTPSrv
                 .EnableSsl = True
                 .Credentials = New System.Net.NetworkCredential(EMailAcc, EMailPW)
@@ -113,7 +113,7 @@ Friend Class form1
         ' Send the acknowledgement back to the operator
         Try
             If Not Sent Then Exit Try ' the report did not go
-            Dim SMTPSrv1 As New SmtpClient(SMTPAcc, SMTPPort)
+            Dim SMTPSrv1 As New SmtpClient(SMTPHost, SMTPPort)
             With SMTPSrv1
                 .EnableSsl = True
                 .Credentials = New System.Net.NetworkCredential(EMailAcc, EMailPW)
